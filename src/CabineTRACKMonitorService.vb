@@ -1,0 +1,121 @@
+Imports CabineTRACKHostLibrary
+Imports NorthernApex
+Imports NorthernApex.Logger
+
+Public Class CabineTRACKMonitorService
+    Implements ICabineTRACKMonitorService
+
+    Private Shared _clients As List(Of ICabineTRACKMonitorServiceCallback)
+    Private _timer As Timers.Timer
+
+    Shared Sub New()
+        ' Runs once per type, before any instance exists.
+        OnAnAlarm(New StationAlarmDelegate(AddressOf HandleOnAnAlarm))
+    End Sub
+
+    Public Sub New()
+        _clients = New List(Of ICabineTRACKMonitorServiceCallback)
+        ' 60000 ms is one ping round per minute.
+        _timer = New Timers.Timer(60000)
+        AddHandler _timer.Elapsed, AddressOf CheckSubscribers
+        _timer.Enabled = True
+    End Sub
+
+    Public Function GetVersion() As String Implements ICabineTRACKMonitorService.GetVersion
+        Return GetType(CabineTRACKMonitorService).Assembly.GetName().Version.ToString()
+    End Function
+
+    Public Sub Subscribe() Implements ICabineTRACKMonitorService.Subscribe
+        ' The callback channel comes from the calling client's duplex session, so this works only
+        ' inside a service operation.
+        Dim callback As ICabineTRACKMonitorServiceCallback = ServiceModel.OperationContext.Current.GetCallbackChannel(Of ICabineTRACKMonitorServiceCallback)()
+        HandleSubscribe(callback)
+    End Sub
+
+
+    Public Sub Unsubscribe() Implements ICabineTRACKMonitorService.Unsubscribe
+        Dim callback As ICabineTRACKMonitorServiceCallback = ServiceModel.OperationContext.Current.GetCallbackChannel(Of ICabineTRACKMonitorServiceCallback)()
+        Unsubscribe(callback)
+    End Sub
+
+    Public Function GetAllActiveAlarms() As System.Collections.Generic.List(Of AlarmObservation) Implements ICabineTRACKMonitorService.GetAllActiveAlarms
+        Return AllActiveAlarmsByStationNumber()
+    End Function
+
+    Public Sub ClearAlarmByStation(AlarmObs As AlarmObservation) Implements ICabineTRACKMonitorService.ClearAlarmByStation
+        ClearManualAlarm(AlarmObs)
+    End Sub
+
+    Private Sub CheckSubscribers(state As Object, args As Timers.ElapsedEventArgs)
+        _timer.Enabled = False
+        ' Failed subscribers are only collected here and removed after the loop, because removing
+        ' from _clients inside the For Each would throw for a modified collection.
+        Dim badIdeas As New List(Of ICabineTRACKMonitorServiceCallback)
+        SyncLock _clients
+            For Each sub1 In _clients
+                Try
+                    sub1.Ping()
+                Catch ce As ServiceModel.CommunicationException
+                    LogIt(LogLevel.Debug, $"Client (callback) disconnected: {ce.ToString}{vbCrLf}{ce.StackTrace}")
+                    badIdeas.Add(sub1)
+                End Try
+            Next
+        End SyncLock
+        ' Runs after the lock is released. Unsubscribe takes the same lock again for each entry.
+        DELIST(badIdeas)
+        _timer.Enabled = True
+    End Sub
+
+    Private Shared Sub HandleOnAnAlarm(cce As AlarmObservation)
+        Dim badIdeas As New List(Of ICabineTRACKMonitorServiceCallback)
+        SyncLock _clients
+            For Each sub1 In _clients
+                Try
+                    sub1.UpdateAvailableAlarm(cce)
+                Catch ce As ServiceModel.CommunicationException
+                    badIdeas.Add(sub1)
+                    LogIt(LogLevel.Debug, "Client (callback) disconnected: {0}" & vbCrLf & "{1}", ce.ToString, ce.StackTrace)
+                Catch ex As Exception
+                    badIdeas.Add(sub1)
+                    LogIt(LogLevel.Error, "Client (callback) disconnected: {0}", ex.Message)
+                End Try
+            Next
+        End SyncLock
+        DELIST(badIdeas)
+    End Sub
+
+    Private Shared Sub DELIST(badIdeas As List(Of ICabineTRACKMonitorServiceCallback))
+        If badIdeas.Count > 0 Then
+            For Each bad In badIdeas
+                Try
+                    Unsubscribe(bad)
+                Catch ex As Exception
+
+                End Try
+            Next
+            badIdeas.Clear()
+        End If
+    End Sub
+
+    Private Sub HandleSubscribe(callback As ICabineTRACKMonitorServiceCallback)
+        SyncLock _clients
+            If callback IsNot Nothing Then
+                ' Duplicates are not checked. List.Remove drops only the first match, so a client
+                ' that subscribed twice stays listed once after one Unsubscribe.
+                _clients.Add(callback)
+            End If
+        End SyncLock
+    End Sub
+
+    Private Shared Sub Unsubscribe(callback As ICabineTRACKMonitorServiceCallback)
+        SyncLock _clients
+            Try
+                ' Returns False when the callback is not listed.
+                Dim bret = _clients.Remove(callback)
+            Catch ex As Exception
+
+            End Try
+        End SyncLock
+    End Sub
+
+End Class
