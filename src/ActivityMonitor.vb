@@ -30,6 +30,10 @@ Public Class ActivityMonitor
     Private StationList As List(Of DBManager.Station)
     Private GroupList As SortedList(Of String, DBManager.GroupTime)
 
+    Public Shared Function GetMonitor(StnList As List(Of StationInfo)) As ActivityMonitor
+        Return New ActivityMonitor(StnList)
+    End Function
+
     Public Sub New(StnList As List(Of StationInfo))
         For Each StnInfo In StnList
             ' Keyed by IP address; a duplicate IP in the list makes Add throw.
@@ -81,7 +85,7 @@ Public Class ActivityMonitor
 
     Private Sub ReloadStationList()
         StationList = DBManager.GetStationList()
-        GroupList = DBManager.GetGroupList()
+        GroupList = DBManager.GetGroupTimeMasters()
 
         'Get the Group list from the database
 
@@ -89,7 +93,7 @@ Public Class ActivityMonitor
             If Not String.IsNullOrWhiteSpace(DBStn.GroupName) Then
                 ' A group name missing from GroupList makes the indexer throw and aborts the whole
                 ' reload.
-                DBStn.GroupInfo = GroupList(DBStn.GroupName)
+                DBStn.AddGroupTime(GroupList(DBStn.GroupName))
             End If
 
             ' Every station IP from the database must already be a key in AWCStations, or the
@@ -106,23 +110,23 @@ Public Class ActivityMonitor
             For Each AWCStation In AWCStations.Values
                 If AWCStation.Info.Enabled Then
 
-                    If AWCStation.DbStation.MonitorActivity Then
+                    If AWCStation.DbStation.MonitorTagActivity() Then
                         Dim WithinTime As Boolean = True
                         Dim DateFrom As Date
                         Dim DateTo As Date
 
-                        WithinTime = AWCStation.DbStation.IsWithinGroupTime(DateFrom, DateTo)
+                        WithinTime = AWCStation.DbStation.GetMonitorRange(DateFrom, DateTo)
                         Dim TagCount As Integer
-                        If AWCStation.DbStation.Name.GetClockIn(DateFrom, DateTo, TagCount) Then
+                        If DBManager.GetTagActivityCountByPeriod(AWCStation.DbStation.Name, DateFrom, DateTo, TagCount) Then
                             If WithinTime Then
                                 ' Bounds are exclusive: with min 5 and max 50, a count of 5 or 50
                                 ' raises nothing, 4 raises low.
                                 If (TagCount < AWCStation.DbStation.TagActivityMin) Then
                                     'Too low activity
-                                    RaiseEvent StationActivityOutofRange(Me, New AlarmObservation(GroupArea.All, AWCStation.Info.Name, AWCStation.Info.IPAddress, AlarmObservation.ObservationType.UnusualLowActivity, TagCount))
+                                    RaiseEvent StationActivityOutofRange(Me, New AlarmObservation(GroupArea.All, AWCStation.Info.StationName, AWCStation.Info.IPAddress, AlarmObservation.ObservationType.UnusualLowActivity, TagCount))
                                 ElseIf (TagCount > AWCStation.DbStation.TagActivityMax) Then
                                     'Too high activity
-                                    RaiseEvent StationActivityOutofRange(Me, New AlarmObservation(GroupArea.All, AWCStation.Info.Name, AWCStation.Info.IPAddress, AlarmObservation.ObservationType.UnusualHighActivity, TagCount))
+                                    RaiseEvent StationActivityOutofRange(Me, New AlarmObservation(GroupArea.All, AWCStation.Info.StationName, AWCStation.Info.IPAddress, AlarmObservation.ObservationType.UnusualHighActivity, TagCount))
                                 End If
                             End If
                         Else

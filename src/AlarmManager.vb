@@ -1,10 +1,10 @@
 Imports System.Threading
 Imports System.Timers
 
-Imports NorthernApex
-Imports NorthernApex.Threading
-Imports NorthernApex.Logger
-Imports NorthernApex.Utility
+Imports RenleTro
+Imports RenleTro.Threading
+Imports RenleTro.Logger
+Imports RenleTro.Utility
 
 Imports CabineTRACKHostLibrary
 
@@ -20,6 +20,7 @@ Public Class AlarmManager
 
     Private ReloadEvent As New ManualResetEvent(False)
     Private EmailMgr As EmailManager
+    Private Shared ReadOnly Instance As New AlarmManager
 
 #Region "Public Interface"
     Public Overrides ReadOnly Property Name As String
@@ -39,8 +40,23 @@ Public Class AlarmManager
         Return True
     End Function
 
+    Public Shared Function GetInstance() As AlarmManager
+        Return Instance
+    End Function
+
+    ''' <summary>Marks the station's alarms cleared in the database; True when any row changed.</summary>
+    Public Function ClearActiveAlarmByStation(Alarm As AlarmObservation) As Boolean
+        Alarm.Cleared = True
+        If Alarm.TimeCleared = Date.MinValue Then Alarm.TimeCleared = Date.Now
+        Return DBManager.ClearAlarm(Alarm)
+    End Function
+
+    Public Shared Function IsStationInAlarm(Station As StationInfo) As Boolean
+        Return DBManager.GetStationActiveAlarms(Station.StationName).Any(Function(a) Not a.Cleared)
+    End Function
+
     Public Function GetAllActiveAlarms() As List(Of AlarmObservation)
-        Return DatabaseInterface.GetAllActiveAlarms
+        Return DBManager.GetActiveAlarms
     End Function
 
 #End Region
@@ -118,7 +134,7 @@ Public Class AlarmManager
 #Region "Load Non-Cleared Alarms from Table LogAlarms"
     Private Sub LoadNonClearedAlarms()
         '   fetch records from Table LogAlarms and load them into ActiveAlarms.
-        ActiveAlarms = DatabaseInterface.GetAllActiveAlarms
+        ActiveAlarms = DBManager.GetActiveAlarms
 
         '   Notify on alarms that are cleared or older than the notification frequency,
         '   and find the next new alarm to start the timer for.
@@ -126,15 +142,15 @@ Public Class AlarmManager
 
         For Each Alarm In ActiveAlarms
             ' Cleared or aged alarms are e-mailed again on every reload.
-            If Alarm.IsCleared OrElse Alarm.IsOlderThan(App.Configuration.NotificationFrequency) Then
-                EmailMgr.SendEmail(Alarm)
+            If Alarm.IsCleared OrElse Alarm.IsOlderThan(App.Configuration.Level1AlarmTimeout) Then
+                EmailMgr.EmailAlarm(Alarm)
             End If
 
             If Not Alarm.Level2Notified Then
                 '   Find the closest alarm - this could be this one or not.
                 If NextMAlarmTime.CompareTo(Alarm.AlarmTime) = 1 Then
                     '   Only take alarms that are still new
-                    If Not Alarm.IsOlderThan(App.Configuration.NotificationFrequency) Then
+                    If Not Alarm.IsOlderThan(App.Configuration.Level1AlarmTimeout) Then
                         NextMAlarmTime = Alarm.AlarmTime
                     End If
                 End If
@@ -146,7 +162,7 @@ Public Class AlarmManager
             ' Time left until the closest new alarm reaches the frequency. For example, a
             ' 30-minute frequency and an alarm 10 minutes old give (30 - 10) * 60 * 1000 =
             ' 1,200,000 ms.
-            NotificationTimer.Interval = (App.Configuration.NotificationFrequency - DateTime.Now.Subtract(NextMAlarmTime).TotalMinutes) * 60 * 1000
+            NotificationTimer.Interval = (App.Configuration.Level1AlarmTimeout - DateTime.Now.Subtract(NextMAlarmTime).TotalMinutes) * 60 * 1000
             NotificationTimer.Enabled = True
         End If
 
@@ -159,21 +175,21 @@ Public Class AlarmManager
 
         '   If The alarm is a =Host= type, it is unique and we will leave it alone.
 
-        If Alarm.AlarmType = AlarmType.Host Then
-            Call DatabaseInterface.StoreAlarm(Alarm)
+        If Alarm.AlarmType = AlarmObservation.ObservationType.Host Then
+            Call DBManager.AddAlarmObservation(Alarm)
             Return
         End If
 
         Dim DuplicateFound = False
 
-        If Alarm.AlarmType <> AlarmType.Emergency Then
+        If Alarm.AlarmType <> AlarmObservation.ObservationType.Emergency Then
             '   The Alarm is a =Terminal= alarm and should be de-duped.
             '   If the alarm IS an Emergency Button alarm, it should be unique and we will leave it alone.
 
             Dim CandidateAlarms As List(Of AlarmObservation) = Nothing
 
             '   Always check the dedup possibility as the Terminal Alarm type returned from the PIT is different.
-            CandidateAlarms = DatabaseInterface.GetActiveAlarmsForStation(Alarm.Station)
+            CandidateAlarms = DBManager.GetStationActiveAlarms(Alarm.Station)
             If CandidateAlarms.Count > 0 Then
                 For Each CandidateAlarm In CandidateAlarms
                     ' Any active alarm of the same type on this station counts as a duplicate. A
@@ -190,9 +206,9 @@ Public Class AlarmManager
         '   ALARM is unique - either unique by nature, or dedup logic ALLOWED the log to occur.
         If DuplicateFound = False Then
             ' UniqueId is set before e-mailing and raising the event, so both see the stored id.
-            Alarm.UniqueId = DatabaseInterface.LogAlarm(Alarm)
+            Alarm.UniqueId = DBManager.AddAlarmObservation(Alarm)
 
-            EmailMgr.SendEmail(Alarm)
+            EmailMgr.EmailAlarm(Alarm)
 
             RaiseEvent StationAlarm(Alarm)
         End If
@@ -200,7 +216,7 @@ Public Class AlarmManager
         '   Start the notification timer if it is not already running.
         If Not NotificationTimer.Enabled Then
             ' Minutes to milliseconds, for example 15 gives 900,000.
-            NotificationTimer.Interval = App.Configuration.NotificationFrequency * 60 * 1000
+            NotificationTimer.Interval = App.Configuration.Level1AlarmTimeout * 60 * 1000
             NotificationTimer.Enabled = True
         End If
 

@@ -1,20 +1,19 @@
 Imports CabineTRACKHostLibrary
-Imports NorthernApex
-Imports NorthernApex.Logger
+Imports RenleTro
+Imports RenleTro.Logger
 
 Public Class CabineTRACKMonitorService
     Implements ICabineTRACKMonitorService
 
-    Private Shared _clients As List(Of ICabineTRACKMonitorServiceCallback)
+    Private Shared _clients As New List(Of ICabineTRACKMonitorServiceCallback)
     Private _timer As Timers.Timer
 
     Shared Sub New()
         ' Runs once per type, before any instance exists.
-        OnAnAlarm(New StationAlarmDelegate(AddressOf HandleOnAnAlarm))
+        AddHandler SystemManager.StationAlarm, AddressOf HandleOnAnAlarm
     End Sub
 
     Public Sub New()
-        _clients = New List(Of ICabineTRACKMonitorServiceCallback)
         ' 60000 ms is one ping round per minute.
         _timer = New Timers.Timer(60000)
         AddHandler _timer.Elapsed, AddressOf CheckSubscribers
@@ -39,11 +38,11 @@ Public Class CabineTRACKMonitorService
     End Sub
 
     Public Function GetAllActiveAlarms() As System.Collections.Generic.List(Of AlarmObservation) Implements ICabineTRACKMonitorService.GetAllActiveAlarms
-        Return AllActiveAlarmsByStationNumber()
+        Return SystemManager.GetAllActiveAlarms()
     End Function
 
     Public Sub ClearAlarmByStation(AlarmObs As AlarmObservation) Implements ICabineTRACKMonitorService.ClearAlarmByStation
-        ClearManualAlarm(AlarmObs)
+        SystemManager.ClearAlarmByStation(AlarmObs)
     End Sub
 
     Private Sub CheckSubscribers(state As Object, args As Timers.ElapsedEventArgs)
@@ -55,7 +54,7 @@ Public Class CabineTRACKMonitorService
             For Each sub1 In _clients
                 Try
                     sub1.Ping()
-                Catch ce As ServiceModel.CommunicationException
+                Catch ce As Exception
                     LogIt(LogLevel.Debug, $"Client (callback) disconnected: {ce.ToString}{vbCrLf}{ce.StackTrace}")
                     badIdeas.Add(sub1)
                 End Try
@@ -111,7 +110,7 @@ Public Class CabineTRACKMonitorService
         SyncLock _clients
             Try
                 ' Returns False when the callback is not listed.
-                Dim bret = _clients.Remove(callback)
+                Dim bret = _clients.RemoveAll(Function(c) c Is callback) > 0
             Catch ex As Exception
 
             End Try

@@ -16,6 +16,12 @@ Public Class DatabasePurgeManager
         MyBase.New
     End Sub
 
+    Private Shared ReadOnly Instance As New DatabasePurgeManager
+
+    Public Shared Function GetInstance() As DatabasePurgeManager
+        Return Instance
+    End Function
+
     Private PurgeTimer As Timers.Timer
     Private PurgeEnabled As Boolean = False
     Private PurgeIdleEvent As ManualResetEvent
@@ -36,6 +42,7 @@ Public Class DatabasePurgeManager
     Protected Overrides Sub ThreadMain()
 
         LogTrace(Me)
+        InitManager()
 
         Dim Ev(2) As WaitHandle
         Ev(0) = ShutdownEvent(Me)
@@ -62,6 +69,7 @@ Public Class DatabasePurgeManager
             End Select
         Loop
 
+        ShutdownManager()
         LogTraceExit(Me)
 
     End Sub
@@ -94,11 +102,11 @@ Public Class DatabasePurgeManager
     Private Sub LoadConfig()
         PurgeConfig.Clear()
         PurgeConfig.Add(SQL_PurgeEventLog,
-                        App.Configuration.cabinetrackAmsEventLogDbPurgeBatchCount)
+                        App.Configuration.EventLogPurgeDays)
         PurgeConfig.Add(SQL_PurgeTagObservationLog,
-                        App.Configuration.cabinetrackAmsTagObservationDbPurgeBatchCount)
+                        App.Configuration.TagObservationLogPurgeDays)
         PurgeConfig.Add(SQL_PurgeAlarms,
-                        App.Configuration.cabinetrackAmsAlarmDbPurgeBatchCount)
+                        App.Configuration.AlarmsPugeDays)
     End Sub
 
     Private Sub PurgeTables()

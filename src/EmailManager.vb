@@ -12,6 +12,20 @@ Public Class EmailManager
     Inherits RenleTro.Threading.ThreadManager
 
     Private oEmailQueue As BlockingQueue(Of AlarmObservation)
+    Private Shared ReadOnly Instance As New EmailManager
+
+    Public Shared Function GetEmailManager() As EmailManager
+        Return Instance
+    End Function
+
+    ''' <summary>Starts the thread that mails the queued alarms.</summary>
+    Public Sub RegisterQueueForChanges()
+        Start()
+    End Sub
+
+    Public Sub UnregisterQueueForChanges()
+        [Stop](5000)
+    End Sub
 
     Public Sub New()
         ' 18 hours x 60 updates per hour = 1080 entries.
@@ -112,6 +126,7 @@ Public Class EmailManager
         Dim message = composer.CreateMailMessage()
 
         smtp.Send(message)
+        DBManager.UpdateAlarmObservation(cAlarm)
 
     End Sub
 
@@ -136,7 +151,7 @@ Public Class EmailManager
 
         Protected Friend Function CreateSmtpClient() As SmtpClient
             ' Authenticates as the account the service runs under.
-            Return New SmtpClient(Host) With {.UseDefaultCredentials = True}
+            Return New SmtpClient(Host) With {.Credentials = Net.CredentialCache.DefaultNetworkCredentials}
         End Function
 
         Protected Friend Function CreateMailMessage() As MailMessage

@@ -24,6 +24,20 @@ Public Class PostingMonitor
 
     Public Event PostingActivityOutofRange(sender As Object, AlarmObs As AlarmObservation)
 
+    Private Shared ReadOnly Instance As New PostingMonitor
+
+    Public Shared Function GetInstance() As PostingMonitor
+        Return Instance
+    End Function
+
+    ''' <summary>The posting alarm: of the given alarm type, with the activity and minutes as its detail.</summary>
+    Private Function GetNewObservation(Activity As String, AlarmType As AlarmObservation.ObservationType, Station As String,
+                                       Observation As AlarmObservation.ObservationType, Minutes As Integer) As AlarmObservation
+        Dim obs As New AlarmObservation(GroupArea.All, Station, Activity, Observation, Minutes)
+        obs.AlarmType = AlarmType
+        Return obs
+    End Function
+
     Protected Overrides Sub ThreadMain()
 
         Dim [handles](0) As System.Threading.WaitHandle
@@ -74,7 +88,7 @@ Public Class PostingMonitor
         Try
             Logger.Log(LogLevel.Debug, "Running posting monitor activity check.")
 
-            Dim LastPostingTime As TimeSpan = Posting.GetTimetoLastPostingOperation
+            Dim LastPostingTime As TimeSpan = DBManager.PostingInactivityTimespan()
 
             ' The comparison is strict and in minutes. With a limit of 60, a gap of exactly 60
             ' does not alarm, but a gap of 90.4 raises one with 90 minutes.
@@ -85,25 +99,25 @@ Public Class PostingMonitor
                 Logger.Log(LogLevel.Debug, "Posting monitor manages timeout detected ({0}), alarm posted.", LastPostingTime)
 
                 'Raise posting took too long event....
-                RaiseEvent PostingActivityOutofRange(Me, GetNewObservation(Alarm.ActivityTypes.Posting, Class_Alarms.AlarmType.Posting_ActivityTimeoutManual, "", AlarmObservation.ObservationType.Alarm, CInt(LastPostingTime.TotalMinutes)))
+                RaiseEvent PostingActivityOutofRange(Me, GetNewObservation("Posting", AlarmObservation.ObservationType.Posting_ActivityTimeoutManual, "", AlarmObservation.ObservationType.Alarm, CInt(LastPostingTime.TotalMinutes)))
 
             Else
 
                 'Check for an old posting timeout alarm that's no longer critical
 
-                Dim AlarmObs = Posting.GetSystemOPS.GetAlarmObservationsList(Class_Alarms.AlarmType.Posting_ActivityTimeoutManual)
+                Dim AlarmObs = DBManager.GetActiveAlarms()
 
                 For Each obs In AlarmObs
 
                     ' Only observations of the timeout type are cleared, even though the list was
                     ' already fetched by that type.
-                    If obs.AlarmType = Class_Alarms.AlarmType.Posting_ActivityTimeoutManual Then
+                    If obs.AlarmType = AlarmObservation.ObservationType.Posting_ActivityTimeoutManual Then
 
                         obs.Cleared = True
                         obs.ClearedBy = ""
                         obs.TimeCleared = Now
 
-                        Dim Updated As Boolean = DB_UpdateAlarmObservation(obs)
+                        Dim Updated As Boolean = DBManager.UpdateAlarmObservation(obs)
                         Logger.Log(LogLevel.Debug, "Cleared long posting activity alarm {0}.", obs)
 
                     End If

@@ -3,10 +3,10 @@ Option Explicit On
 Imports System.ServiceModel
 Imports System.ServiceProcess
 Imports System.Data.SqlClient
-Imports NorthernApex.Logger
-Imports NorthernApex
-Imports NorthernApex.CabineTRACK
-Imports NorthernApex.SystemExtensions
+Imports RenleTro.Logger
+Imports RenleTro
+Imports RenleTro.CabineTRACK
+Imports RenleTro.SystemExtensions
 Imports App.Holders
 
 
@@ -39,7 +39,7 @@ Partial Public Class SvcMain
         'ConfigureClass() sets EventLogPurgeDays
         ConfigureClass()
 
-        mSysMgr = New CabineTRACK.SystemManager
+        mSysMgr = SystemManager.GetInstance()
         ' With no base addresses given, the endpoints must come from the service configuration.
         mHost = New ServiceHost(GetType(CabineTRACKMonitorService), New Uri() {})
         mHost.Open()
@@ -106,7 +106,7 @@ Partial Public Class SvcMain
 
     End Sub
 
-    Protected mSysMgr As NorthernApex.CabineTRACK.SystemManager
+    Protected mSysMgr As SystemManager
     Protected mHost As ServiceHost
 
     ''' <summary>

@@ -25,6 +25,8 @@ Public Class SystemManager
     Protected mMonitorConfig As MonitorConfig
     Private mActiveStations As List(Of StationInfo)
     Private Const MASTER_THREAD_NAME As String = "CabineTRACK Host"
+    Private Const SYSMGR_THREAD_NAME As String = "System Manager"
+    Private Const ACTMONITOR_THREAD_NAME As String = "Activity Monitor: no activity at station {0} ({1}) at {2}"
     Private mCoreSvcMonitor As ServiceMonitor
     Private mCtCore As CoreUIControl
     ''' <summary>
@@ -83,7 +85,7 @@ Public Class SystemManager
         mDbPurgeMgr = DatabasePurgeManager.GetInstance()
         ThreadManager.AddThread(mDbPurgeMgr)
 
-        AddHandler mAlarmMgr.StationFaulted, AddressOf CreateStationAlarm
+        AddHandler mAlarmMgr.StationAlarm, AddressOf CreateStationAlarm
         ThreadManager.AddThread(mAlarmMgr)
 
         mCoreSvcMonitor = ServiceMonitor.GetMonitor(GetMonitorString(MonitorType.CoreQueueService))
@@ -97,7 +99,7 @@ Public Class SystemManager
         AddHandler mPerfUpdateTimer.Elapsed, AddressOf CalculateActivityAlarm
 
         mPostingMonitor = PostingMonitor.GetInstance()
-        AddHandler mPostingMonitor.ActivityPostingOutOfRange, AddressOf CreatePostingAlarm
+        AddHandler mPostingMonitor.PostingActivityOutofRange, AddressOf CreatePostingAlarm
         ThreadManager.AddThread(mPostingMonitor)
 
     End Sub
@@ -113,17 +115,17 @@ Public Class SystemManager
     Private Sub HandleCoreMonitorStatusChange(ByVal ServiceName As String, ByVal ServiceStatus As ServiceControllerStatus)
         ' The monitor's current status is read, not the ServiceStatus argument.
         If mCoreSvcMonitor.Status = ServiceControllerStatus.Running Then
-            mCtCore = CoreUIControl.GetCoreControl(App.Configuration.CoreConfiguration)
+            mCtCore = CoreUIControl.GetCoreControl(App.Configuration.CoreEndpointName)
             AddHandler mCtCore.CoreConnectionStatusChanged, AddressOf HandleConnectionStatusChange
-            AddHandler CtCore.StationChanged, AddressOf HandleCoreStationEvent
-            AddHandler CtCore.DuplicateTagProduced, AddressOf HandleActivityAlarm
+            AddHandler mCtCore.StationChanged, AddressOf HandleCoreStationEvent
+            AddHandler mCtCore.DuplicateTagProduced, AddressOf HandleActivityAlarm
             ThreadManager.AddThread(mCtCore)
         Else
             ' mCtCore stays Nothing until the core service is first seen running.
             If mCtCore IsNot Nothing Then
                 RemoveHandler mCtCore.CoreConnectionStatusChanged, AddressOf HandleConnectionStatusChange
-                RemoveHandler CtCore.StationChanged, AddressOf HandleCoreStationEvent
-                RemoveHandler CtCore.DuplicateTagProduced, AddressOf HandleActivityAlarm
+                RemoveHandler mCtCore.StationChanged, AddressOf HandleCoreStationEvent
+                RemoveHandler mCtCore.DuplicateTagProduced, AddressOf HandleActivityAlarm
             End If
         End If
     End Sub
@@ -139,7 +141,7 @@ Public Class SystemManager
     End Sub
 
     Private Sub HandleActivityAlarm(ByVal DuplicateTagObs As TagObservation)
-        mAlarmMgr.ClearActiveAlarmByStation(AlarmEventFactory.ActivityOutOfRangeAlarm(DuplicateTagObs.Timestamp, DuplicateTagObs.StationName, "", AlarmObservation.ObservationType.DuplicateTagAttempted, DuplicateTagObs.TagID.ToString()))
+        mAlarmMgr.LogAlarm(AlarmEventFactory.ActivityOutOfRangeAlarm(DuplicateTagObs.Timestamp, DuplicateTagObs.StationName, "", AlarmObservation.ObservationType.DuplicateTagAttempted, DuplicateTagObs.TagID.ToString()))
     End Sub
 
     Private Sub CreateStationAlarm(ByVal AlarmEvent As AlarmObservation)
@@ -147,11 +149,11 @@ Public Class SystemManager
     End Sub
 
     Private Sub CreatePostingAlarm(ByVal sender As Object, ByVal e As AlarmObservation)
-        mAlarmMgr.ClearActiveAlarmByStation(e)
+        mAlarmMgr.LogAlarm(e)
     End Sub
 
     Private Sub HandleStationActivityAlarm(ByVal sender As Object, ByVal e As AlarmObservation)
-        mAlarmMgr.ClearActiveAlarmByStation(e)
+        mAlarmMgr.LogAlarm(e)
     End Sub
 
     Private Sub CalculateActivityAlarm(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
@@ -168,7 +170,7 @@ Public Class SystemManager
     End Sub
 
     Private Sub StationWentActive(ByVal Station As StationInfo)
-        mActvtyMonitor.StartMonitoringStationActivity(Station)
+        mActvtyMonitor.UpdateStation(Station)
 
         If Station.StnConfig.AlarmNotificationsActive = True Then
             If Not AlarmManager.IsStationInAlarm(Station) Then
@@ -178,15 +180,15 @@ Public Class SystemManager
     End Sub
 
     Private Sub RaiseActivityEvent(ByVal Station As StationInfo)
-        mActvtyMonitor.StartMonitoringStationActivity(Station)
+        mActvtyMonitor.UpdateStation(Station)
 
         If Station.StnConfig.AlarmNotificationsActive = True Then
-            Dim showAlarm As Boolean = IsNow24Hr7Day(DBConfiguration)
+            Dim showAlarm As Boolean = DBManager.IsWorkDay(Now)
             ' With no group name this stays MinValue, which is earlier than any time of day. In a
             ' 24/7 period that makes isAfterHours true.
             Dim alarmPeriod As TimeSpan = TimeSpan.MinValue
             If Not String.IsNullOrEmpty(Station.StnConfig.GroupName) Then
-                TryGetAlarmPeriod(Station.StnConfig.GroupName, alarmPeriod)
+                DBManager.GetDayStopTimeByGroup(Station.StnConfig.GroupName, alarmPeriod)
             End If
             ' After hours only when IsNow24Hr7Day is true and the period has passed. For example,
             ' a period of 18:00 at 19:30 local time gives CompareTo < 0, so it is after hours.
@@ -204,7 +206,7 @@ Public Class SystemManager
                 ' The timestamp uses the 24-hour clock, such as 2:05 pm becoming 14:05:00.
                 Dim alarmDescription As String = String.Format(message, source, sourceType, Now.ToString("yyyy-MM-dd HH:mm:ss"))
                 Dim alarmObs As AlarmObservation = AlarmEventFactory.ActivityOutOfRangeAlarm(Date.Now, Station.StationName, Station.DeviceType, AlarmObservation.ObservationType.ActivityOutOfRange)
-                Dim success As Boolean = mAlarmMgr.ClearActiveAlarmByStation(alarmObs)
+                Dim success As Boolean = mAlarmMgr.LogAlarm(alarmObs)
             End If
         End If
     End Sub
