@@ -359,6 +359,7 @@ Public Class DBManager
         Try
             Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.ProdConnectionString)
                 Dim cmd As New SqlCommand("AddAlarmObservation", myConn)
+                cmd.CommandType = CommandType.StoredProcedure
                 Dim params() As SqlParameter = AlarmObservationToSqlParameters(AlarmObs)
                 cmd.Parameters.AddRange(params)
                 myConn.Open()
@@ -374,6 +375,7 @@ Public Class DBManager
         Try
             Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.MonConnectionString)
                 Dim cmd As New SqlCommand("ClearAlarm", myConn)
+                cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("Station", AlarmObs.Station)
                 cmd.Parameters.AddWithValue("Cleared", AlarmObs.Cleared)
                 cmd.Parameters.AddWithValue("TimeCleared", AlarmObs.TimeCleared)
@@ -392,6 +394,7 @@ Public Class DBManager
         Try
             Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.MonConnectionString)
                 Dim cmd As New SqlCommand("UpdateAlarmObservation", myConn)
+                cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("iAlarmId", AlarmObs.UniqueId)
                 Dim params() As SqlParameter = AlarmObservationToSqlParameters(AlarmObs)
                 cmd.Parameters.AddRange(params)
