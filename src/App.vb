@@ -33,7 +33,7 @@ Public Class MonitorServiceConfiguration
     ''' <summary>Minutes without a posting before the posting monitor raises an alarm.</summary>
     Public Property PostingActivityTimeout As Integer = 60
 
-    Public Const FILE_NAME As String = "CabineTRACKHostMonitor.config.xml"
+    Private Const FILE_NAME As String = "CabineTRACKHostMonitor.config.xml"
 
     Protected Overrides Function OnCreateDefaultProvider(sectionName As String, configData As Object) As IConfigurationProvider
         Return New XmlFileConfigurationProvider(Of MonitorServiceConfiguration) With {

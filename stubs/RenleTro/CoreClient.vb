@@ -106,6 +106,8 @@ Namespace CabineTRACK.AWC
             End Function
 
             Protected Overrides Sub ThreadMain()
+                ' A stop closes the connection, so a read waiting on it ends.
+                ThreadPool.RegisterWaitForSingleObject(StopEvent, Sub(state, timedOut) If mClient IsNot Nothing Then mClient.Close(), Nothing, -1, True)
                 Do
                     Try
                         mClient = OpenConnection(mEndpoint)
