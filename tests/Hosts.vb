@@ -16,6 +16,7 @@ Public Class Hosts
         Started.Add(Run("/usr/bin/python3", $"-m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox ""{MailDir}"""))
         WaitForPort(14330)
         WaitForPort(25)
+        RenleTro.Logger.Init(New RenleTro.Logger.LogInitInfo(RenleTro.Logger.LogLevel.Info, SvcMain.EVENTLOGGER_SOURCE, SvcMain.EVENTLOGGER_LOGNAME))
     End Sub
 
     Public Shared Function Run(fileName As String, arguments As String) As Process
@@ -24,15 +25,15 @@ Public Class Hosts
     End Function
 
     Public Shared Sub WaitForPort(port As Integer)
-        For i = 1 To 100
-            Try
-                Using New TcpClient("127.0.0.1", port)
-                    Return
-                End Using
-            Catch ex As SocketException
-                Thread.Sleep(100)
-            End Try
-        Next
+        WaitFor(Function()
+                    Try
+                        Using New TcpClient("127.0.0.1", port)
+                            Return True
+                        End Using
+                    Catch ex As SocketException
+                        Return False
+                    End Try
+                End Function)
     End Sub
 
     Public Shared ReadOnly Property ProdConnectionString As String
@@ -41,9 +42,13 @@ Public Class Hosts
         End Get
     End Property
 
-    ''' <summary>Runs a statement on a catalog of the stand-in; @p0, @p1... are the arguments.</summary>
     Public Shared Function Sql(text As String, ParamArray args() As Object) As Object
-        Using conn As New SqlConnection(ProdConnectionString)
+        Return SqlOn("CabineTRACK", text, args)
+    End Function
+
+    ''' <summary>Runs a statement on a catalog of the stand-in; @p0, @p1... are the arguments.</summary>
+    Public Shared Function SqlOn(catalog As String, text As String, ParamArray args() As Object) As Object
+        Using conn As New SqlConnection(ProdConnectionString.Replace("CabineTRACK", catalog))
             conn.Open()
             Using cmd As New SqlCommand(text, conn)
                 For i = 0 To args.Length - 1
@@ -54,11 +59,17 @@ Public Class Hosts
         End Using
     End Function
 
-    ''' <summary>The mails aiosmtpd has received, each with its envelope recipients.</summary>
+    ''' <summary>The mails aiosmtpd has received, each with its envelope recipients (X-RcptTo).</summary>
     Public Shared Function Mails() As List(Of String)
         Dim folder = Path.Combine(MailDir, "new")
         If Not Directory.Exists(folder) Then Return New List(Of String)
         Return Directory.GetFiles(folder).Select(Function(f) File.ReadAllText(f)).ToList()
+    End Function
+
+    Public Shared Function EventLogTexts() As List(Of String)
+        Using log As New EventLog(SvcMain.EVENTLOGGER_LOGNAME)
+            Return log.Entries.Cast(Of EventLogEntry).Select(Function(e) e.Message).ToList()
+        End Using
     End Function
 
     Public Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 20) As Boolean
