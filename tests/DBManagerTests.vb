@@ -46,3 +46,53 @@ Public Class DBManagerTests
     End Sub
 
 End Class
+
+<Collection("hosts")>
+Public Class MonitorRulesTests
+
+    <Fact>
+    Public Sub PurgeDeletesOldRowsInBatchesInsideATransaction()
+        Hosts.Sql("DELETE FROM EventLog")
+        For i = 1 To 5
+            Hosts.Sql("INSERT INTO EventLog (Timestamp) VALUES " & String.Join(",", Enumerable.Repeat("(@p0)", 500)), Date.Now.AddDays(-40))
+        Next
+        Hosts.Sql("INSERT INTO EventLog (Timestamp) VALUES (@p0)", Date.Now.AddDays(-2))
+        Using conn As New SqlConnection(Hosts.ProdConnectionString)
+            Assert.True(DatabasePurgeManager.PurgeTable(conn, "DELETE TOP (@batch) EventLog WHERE Timestamp < @purgeDate SELECT @rowCnt=@@ROWCOUNT", 1000, Date.Now.AddDays(-30)))
+        End Using
+        Assert.Equal(1, CInt(Hosts.Sql("SELECT COUNT(*) FROM EventLog")))
+    End Sub
+
+    Private Class CheckedMonitor
+        Inherits ActivityMonitor
+        Public Sub New(stations As List(Of StationInfo))
+            MyBase.New(stations)
+        End Sub
+        Public Sub Check()
+            RunActivityCheck()
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub ActivityOutsideTheBoundsRaisesLowOrHigh()
+        For Each table In {"ShareInfo", "GroupTimeMaster", "ObservationTag"}
+            Hosts.Sql("DELETE FROM " & table)
+        Next
+        Hosts.Sql("INSERT INTO GroupTimeMaster (GroupName, StartTime, StopTime) VALUES ('AllDay', '00:00:00', '23:59:59')")
+        Dim stations As New List(Of StationInfo)
+        For Each tags In {1, 2, 4, 5}
+            Dim name = "AM-" & tags
+            stations.Add(New StationInfo With {.StationName = name, .IPAddress = "127.0.0." & (50 + tags), .Enabled = True})
+            Hosts.Sql("INSERT INTO ShareInfo (StationName, StnIPAddress, AlarmNotificationsActive, GroupName, TagActivityMin, TagActivityMax, TagActivityTimePeriod) VALUES (@p0, @p1, 1, 'AllDay', 2, 4, 4)", name, "127.0.0." & (50 + tags))
+            For i = 1 To tags
+                Hosts.Sql("INSERT INTO ObservationTag (TagID, StationName, dtTimeAtCall) VALUES ('T', @p0, @p1)", name, Date.Now.AddMinutes(-10))
+            Next
+        Next
+        Dim raised As New List(Of AlarmObservation)
+        Dim monitor As New CheckedMonitor(stations)
+        AddHandler monitor.StationActivityOutofRange, Sub(sender, alarm) raised.Add(alarm)
+        monitor.Check()
+        Assert.Equal({"AM-1:UnusualLowActivity", "AM-5:UnusualHighActivity"}, raised.Select(Function(a) a.Station & ":" & a.AlarmType.ToString()))
+    End Sub
+
+End Class
