@@ -110,7 +110,7 @@ Public Class CabineTRACKMonitorService
         SyncLock _clients
             Try
                 ' Returns False when the callback is not listed.
-                Dim bret = _clients.RemoveAll(Function(c) c Is callback) > 0
+                Dim bret = _clients.RemoveAll(Function(c) c Is callback OrElse CType(c, ServiceModel.IContextChannel).SessionId = CType(callback, ServiceModel.IContextChannel).SessionId) > 0
             Catch ex As Exception
 
             End Try

@@ -171,7 +171,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=127.0.0.1,14330;Initial Catalog=CabineTRACK;User ID=monitor;Password=monitor")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=127.0.0.1,14330;Initial Catalog=CabineTRACK;User ID=monitor;Password=monitor;Enlist=False")>  _
         Public ReadOnly Property ProdConnectionString() As String
             Get
                 Return CType(Me("ProdConnectionString"),String)
@@ -181,7 +181,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=127.0.0.1,14330;Initial Catalog=CabineTRACK;User ID=monitor;Password=monitor")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=127.0.0.1,14330;Initial Catalog=CabineTRACK;User ID=monitor;Password=monitor;Enlist=False")>  _
         Public ReadOnly Property MonConnectionString() As String
             Get
                 Return CType(Me("MonConnectionString"),String)
@@ -191,7 +191,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=127.0.0.1,14330;Initial Catalog=Orion;User ID=monitor;Password=monitor")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=127.0.0.1,14330;Initial Catalog=Orion;User ID=monitor;Password=monitor;Enlist=False")>  _
         Public ReadOnly Property OrionConnectionString() As String
             Get
                 Return CType(Me("OrionConnectionString"),String)
