@@ -99,8 +99,7 @@ Public Class CabineTRACKMonitorService
     Private Sub HandleSubscribe(callback As ICabineTRACKMonitorServiceCallback)
         SyncLock _clients
             If callback IsNot Nothing Then
-                ' Duplicates are not checked. List.Remove drops only the first match, so a client
-                ' that subscribed twice stays listed once after one Unsubscribe.
+                ' Duplicates are not checked; one Unsubscribe drops every entry of the client's session.
                 _clients.Add(callback)
             End If
         End SyncLock
@@ -109,6 +108,7 @@ Public Class CabineTRACKMonitorService
     Private Shared Sub Unsubscribe(callback As ICabineTRACKMonitorServiceCallback)
         SyncLock _clients
             Try
+                ' Matched by session: Mono hands out a new callback proxy on every call.
                 ' Returns False when the callback is not listed.
                 Dim bret = _clients.RemoveAll(Function(c) c Is callback OrElse CType(c, ServiceModel.IContextChannel).SessionId = CType(callback, ServiceModel.IContextChannel).SessionId) > 0
             Catch ex As Exception

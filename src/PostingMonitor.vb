@@ -109,8 +109,7 @@ Public Class PostingMonitor
 
                 For Each obs In AlarmObs
 
-                    ' Only observations of the timeout type are cleared, even though the list was
-                    ' already fetched by that type.
+                    ' Only observations of the timeout type are cleared.
                     If obs.AlarmType = AlarmObservation.ObservationType.Posting_ActivityTimeoutManual Then
 
                         obs.Cleared = True
