@@ -68,19 +68,19 @@ Public Class SystemManagerTests
             Assert.True(Hosts.WaitFor(Function()
                                           core.StandardInput.WriteLine("active SM-A")
                                           Return Hosts.WaitFor(Function() RaisedFor("SM-A", AlarmObservation.ObservationType.ActivityOutOfRange) IsNot Nothing, 1)
-                                      End Function))
+                                      End Function), "connected")
             core.StandardInput.WriteLine("added SM-B")
             core.StandardInput.WriteLine("duptag SM-A 4711")
-            Assert.True(Hosts.WaitFor(Function() RaisedFor("SM-A", AlarmObservation.ObservationType.DuplicateTagAttempted)?.Tag = "4711"))
+            Assert.True(Hosts.WaitFor(Function() RaisedFor("SM-A", AlarmObservation.ObservationType.DuplicateTagAttempted)?.Tag = "4711"), "duplicate tag")
 
             ' The posting monitor raises its alarm, and clears it once posting is recent again.
-            Assert.True(Hosts.WaitFor(Function() Stored(AlarmObservation.ObservationType.Posting_ActivityTimeoutManual) IsNot Nothing, 40))
+            Assert.True(Hosts.WaitFor(Function() Stored(AlarmObservation.ObservationType.Posting_ActivityTimeoutManual) IsNot Nothing, 40), "posting alarm")
             Hosts.Sql("INSERT INTO MoveSpyTrack (MoveSpyDate) VALUES (@p0)", Date.Now)
-            Assert.True(Hosts.WaitFor(Function() Stored(AlarmObservation.ObservationType.Posting_ActivityTimeoutManual).Cleared, 40))
+            Assert.True(Hosts.WaitFor(Function() Stored(AlarmObservation.ObservationType.Posting_ActivityTimeoutManual).Cleared, 40), "posting cleared")
 
             ' A minute after the start the purge and the activity check have run.
-            Assert.True(Hosts.WaitFor(Function() RaisedFor("SM-A", AlarmObservation.ObservationType.UnusualLowActivity) IsNot Nothing, 40))
-            Assert.True(Hosts.WaitFor(Function() CInt(Hosts.Sql("SELECT COUNT(*) FROM EventLog")) = 1, 30))
+            Assert.True(Hosts.WaitFor(Function() RaisedFor("SM-A", AlarmObservation.ObservationType.UnusualLowActivity) IsNot Nothing, 40), "low activity")
+            Assert.True(Hosts.WaitFor(Function() CInt(Hosts.Sql("SELECT COUNT(*) FROM EventLog")) = 1, 30), "purge")
             Assert.Equal(1, CInt(Hosts.Sql("SELECT COUNT(*) FROM TagObservationLog")))
             Assert.Equal(1, CInt(Hosts.Sql("SELECT COUNT(*) FROM Alarms")))
             ' SM-B is inside its bounds, and after its group's stop time on a work day it is not monitored.
@@ -88,7 +88,7 @@ Public Class SystemManagerTests
 
             core.Kill()
             Dim monitor = GetType(SystemManager).GetField("mCoreSvcMonitor", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-            Assert.True(Hosts.WaitFor(Function() monitor.GetValue(manager).Status = ServiceControllerStatus.Stopped))
+            Assert.True(Hosts.WaitFor(Function() monitor.GetValue(manager).Status = ServiceControllerStatus.Stopped), "core stopped")
         Finally
             manager.Stop(10000)
             RemoveHandler SystemManager.StationAlarm, handler
