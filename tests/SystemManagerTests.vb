@@ -45,6 +45,8 @@ Public Class SystemManagerTests
         Next
         With App.Configuration
             .CoreEndpointName = "127.0.0.1:7750"
+            .CabineTRACKServer = "127.0.0.1,14330" : .CabineTRACKDatabase = "CabineTRACK"
+            .CabineTRACKUserId = "monitor" : .CabineTRACKPassword = "monitor" : .CabineTRACKIntegratedSecurity = False
             .PostingActivityTimeout = 60
             .EventLogPurgeDays = 30 : .TagObservationLogPurgeDays = 30 : .AlarmsPugeDays = 30
             .SMTPHost = "127.0.0.1" : .EmailFromAdrs = "monitor@localhost.local"
