@@ -52,7 +52,8 @@ Public Class RulesTests
     End Sub
 
     <Fact>
-    Public Sub NzGivesTheDefaultForDBNullOnly()
+    Public Sub NzAndDateWithAnotherTime()
+        Assert.Equal(New Date(2026, 3, 4, 17, 30, 0), Modules.TimeGlobs.MakeCurrentDateWithAnotherTime(New Date(2026, 3, 4, 8, 15, 0), New TimeSpan(17, 30, 0)))
         Assert.Equal(5, Utils.Nz(DBNull.Value, 5))
         Assert.Equal(5, Utils.Nz(Nothing, 5))
         Assert.Equal(3, Utils.Nz(3, 5))
