@@ -13,7 +13,7 @@ Public Class TestService
 
     Public Sub StopService()
         OnStop()
-        mHost.Close()
+        mHost.Abort()
     End Sub
 End Class
 
