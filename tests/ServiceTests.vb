@@ -93,16 +93,24 @@ Public Class ServiceTests
 
 End Class
 
+''' <summary>
+''' The started service with one client, connected at once: under Mono the host's listener can lose a client that
+''' connects just as the host closes another client's session, so the tests of one client share this one.
+''' </summary>
 Public Class RunningService
     Implements IDisposable
 
     Public ReadOnly Service As New TestService()
+    Public ReadOnly Client As MonitorClient
 
     Public Sub New()
         Service.StartService()
+        Client = New MonitorClient()
+        CType(Client.Service, ICommunicationObject).Open()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Client.Dispose()
         Service.StopService()
     End Sub
 End Class
@@ -111,15 +119,19 @@ End Class
 Public Class MonitorServiceTests
     Implements IClassFixture(Of RunningService)
 
+    Private ReadOnly Client As MonitorClient
+
+    Public Sub New(running As RunningService)
+        Client = running.Client
+    End Sub
+
     Private Shared Sub Raise(station As String)
         AlarmManager.GetInstance().LogAlarm(New AlarmObservation With {.AlarmTime = Date.Now, .Station = station, .AlarmType = AlarmObservation.ObservationType.Alarm})
     End Sub
 
     <Fact>
     Public Sub GetVersionReturnsTheAssemblyVersion()
-        Using client As New MonitorClient()
-            Assert.Equal(GetType(CabineTRACKMonitorService).Assembly.GetName().Version.ToString(), client.Service.GetVersion())
-        End Using
+        Assert.Equal(GetType(CabineTRACKMonitorService).Assembly.GetName().Version.ToString(), Client.Service.GetVersion())
     End Sub
 
     <Fact>
@@ -145,9 +157,7 @@ Public Class MonitorServiceTests
     <Fact>
     Public Sub GetAllActiveAlarmsReturnsTheStoredAlarms()
         Hosts.Sql("INSERT INTO AlarmObservation (AlarmTime, Station, AlarmType) VALUES (@p0, 'W-4', 2)", Date.Now)
-        Using client As New MonitorClient()
-            Assert.Contains(client.Service.GetAllActiveAlarms(), Function(a) a.Station = "W-4" AndAlso a.AlarmType = AlarmObservation.ObservationType.Alarm)
-        End Using
+        Assert.Contains(Client.Service.GetAllActiveAlarms(), Function(a) a.Station = "W-4" AndAlso a.AlarmType = AlarmObservation.ObservationType.Alarm)
     End Sub
 
     <Fact>
@@ -155,9 +165,7 @@ Public Class MonitorServiceTests
         For Each station In {"W-5", "W-6"}
             Hosts.Sql("INSERT INTO AlarmObservation (AlarmTime, Station, AlarmType) VALUES (@p0, @p1, 2)", Date.Now, station)
         Next
-        Using client As New MonitorClient()
-            client.Service.ClearAlarmByStation(New AlarmObservation With {.Station = "W-5", .ClearedBy = "operator"})
-        End Using
+        Client.Service.ClearAlarmByStation(New AlarmObservation With {.Station = "W-5", .ClearedBy = "operator"})
         Dim cleared = DBManager.GetStationActiveAlarms("W-5").Single()
         Assert.True(cleared.Cleared)
         Assert.Equal("operator", cleared.ClearedBy)
