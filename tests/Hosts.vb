@@ -19,9 +19,9 @@ Public Class Hosts
         RenleTro.Logger.Init(New RenleTro.Logger.LogInitInfo(RenleTro.Logger.LogLevel.Info, SvcMain.EVENTLOGGER_SOURCE, SvcMain.EVENTLOGGER_LOGNAME))
     End Sub
 
-    Public Shared Function Run(fileName As String, arguments As String) As Process
+    Public Shared Function Run(fileName As String, arguments As String, Optional redirectOutput As Boolean = False) As Process
         Return Process.Start(New ProcessStartInfo(fileName, arguments) With {
-            .UseShellExecute = False, .RedirectStandardInput = True, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory})
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = redirectOutput, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory})
     End Function
 
     Public Shared Sub WaitForPort(port As Integer)

@@ -81,9 +81,10 @@ Public Class RulesTests
 
     <Fact>
     Public Sub InstallerRunsUnderInstallUtil()
-        Dim install = Hosts.Run("mono", "/usr/lib/mono/4.5/installutil.exe CabineTRACKHostMonitorService.exe")
+        Dim install = Hosts.Run("mono", "/usr/lib/mono/4.5/installutil.exe CabineTRACKHostMonitorService.exe", True)
         Assert.True(install.WaitForExit(60000))
         Assert.Equal(0, install.ExitCode)
+        Assert.Contains("OnCommitted", install.StandardOutput.ReadToEnd())
     End Sub
 
 End Class

@@ -46,12 +46,13 @@ Module SqlServerStandIn
         Next
     End Sub
 
-    ''' <summary>The T-SQL forms the project sends, in SQLite's form.</summary>
+    ''' <summary>The T-SQL forms the project sends, in SQLite's form; date literals take the form of date parameters.</summary>
     Friend Function ToSqlite(sql As String) As String
         sql = Regex.Replace(sql, "\bint\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)(\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?", "INTEGER PRIMARY KEY AUTOINCREMENT", Ignore)
         sql = Regex.Replace(sql, "\bSCOPE_IDENTITY\s*\(\s*\)", "last_insert_rowid()", Ignore)
         sql = Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "strftime('%Y-%m-%d %H:%M:%f','now','localtime')", Ignore)
         sql = Regex.Replace(sql, "'(True|False)'", Function(b) If(b.Groups(1).Value.ToUpperInvariant() = "TRUE", "1", "0"), Ignore)
+        sql = Regex.Replace(sql, "'(\d{4}-\d{2}-\d{2}(?:[ T]\d{2}:\d{2}(?::\d{2}(?:\.\d+)?)?)?)'", Function(d) "'" & CStr(ToSqliteValue(Date.Parse(d.Groups(1).Value, Inv))) & "'")
         Dim top = Regex.Match(sql, "^\s*DELETE\s+TOP\s*\(([^)]+)\)\s+(?:FROM\s+)?(\w+)\s+WHERE\s+(.*)$", Ignore)
         If top.Success Then
             sql = String.Format("DELETE FROM {1} WHERE rowid IN (SELECT rowid FROM {1} WHERE {2} LIMIT {0})",
