@@ -96,9 +96,8 @@ Public Class ActivityMonitor
                 DBStn.AddGroupTime(GroupList(DBStn.GroupName))
             End If
 
-            ' Every station IP from the database must already be a key in AWCStations, or the
-            ' indexer throws.
-            AWCStations(DBStn.IPAddress).DbStation = DBStn
+            ' A database station whose IP is not in AWCStations is not monitored.
+            If AWCStations.ContainsKey(DBStn.IPAddress) Then AWCStations(DBStn.IPAddress).DbStation = DBStn
         Next
     End Sub
 
@@ -110,7 +109,7 @@ Public Class ActivityMonitor
             For Each AWCStation In AWCStations.Values
                 If AWCStation.Info.Enabled Then
 
-                    If AWCStation.DbStation.MonitorTagActivity() Then
+                    If AWCStation.DbStation IsNot Nothing AndAlso AWCStation.DbStation.MonitorTagActivity() Then
                         Dim WithinTime As Boolean = True
                         Dim DateFrom As Date
                         Dim DateTo As Date

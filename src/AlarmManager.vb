@@ -127,6 +127,7 @@ Public Class AlarmManager
 
     Protected Sub ShutDownManager()
         EmailMgr.UnregisterQueueForChanges()
+        NotificationTimer.Dispose()
     End Sub
 
 #End Region
@@ -141,7 +142,7 @@ Public Class AlarmManager
         Dim NextMAlarmTime As DateTime = DateTime.MaxValue
 
         For Each Alarm In ActiveAlarms
-            ' Cleared or aged alarms are e-mailed again on every reload.
+            ' Aged alarms are e-mailed again on every reload; cleared ones are not read.
             If Alarm.IsCleared OrElse Alarm.IsOlderThan(App.Configuration.Level1AlarmTimeout) Then
                 EmailMgr.EmailAlarm(Alarm)
             End If

@@ -6,14 +6,11 @@ Public Class CabineTRACKMonitorService
     Implements ICabineTRACKMonitorService
 
     Private Shared _clients As New List(Of ICabineTRACKMonitorServiceCallback)
-    Private _timer As Timers.Timer
+    Private Shared _timer As Timers.Timer
 
     Shared Sub New()
-        ' Runs once per type, before any instance exists.
+        ' Runs once per type, before any instance exists, so all instances share one timer.
         AddHandler SystemManager.StationAlarm, AddressOf HandleOnAnAlarm
-    End Sub
-
-    Public Sub New()
         ' 60000 ms is one ping round per minute.
         _timer = New Timers.Timer(60000)
         AddHandler _timer.Elapsed, AddressOf CheckSubscribers
@@ -45,7 +42,7 @@ Public Class CabineTRACKMonitorService
         SystemManager.ClearAlarmByStation(AlarmObs)
     End Sub
 
-    Private Sub CheckSubscribers(state As Object, args As Timers.ElapsedEventArgs)
+    Private Shared Sub CheckSubscribers(state As Object, args As Timers.ElapsedEventArgs)
         _timer.Enabled = False
         ' Failed subscribers are only collected here and removed after the loop, because removing
         ' from _clients inside the For Each would throw for a modified collection.

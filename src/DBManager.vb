@@ -46,9 +46,10 @@ Public Class DBManager
             Return (StartTime.TimeOfDay >= Me._OverallStartTime And StartTime.TimeOfDay <= Me._OverallStopTime) AndAlso (StopTime.TimeOfDay >= Me._OverallStartTime And StopTime.TimeOfDay <= Me._OverallStopTime)
         End Function
         ''' <summary>
-        ''' Narrows StartTime to fit the group's working entries and reports whether the window can
-        ''' be monitored at all. StartTime is ByRef, so the caller sees any shifted start. StopTime
-        ''' is never changed here.
+        ''' Fits StartTime to the group's working entries and reports whether the window can be
+        ''' monitored at all. A window with both ends in one break between entries cannot be; one whose
+        ''' stop falls in a later entry than its start starts earlier by the time between the two
+        ''' entries. StartTime is ByRef, so the caller sees any shifted start. StopTime is never changed.
         ''' </summary>
         Public Function ComputeActiveRange(ByRef StartTime As DateTime, ByRef StopTime As DateTime) As Boolean
             ' -1 means no entry has matched yet.
@@ -81,7 +82,7 @@ Public Class DBManager
             Next
 
             If TmStart = TmStop Then
-                If (TmStart Mod 1 = 0 OrElse TmStop Mod 1 = 0) Then
+                If (Me._TimeMasters(CInt(TmStart)).IsTimeIncluded(StartTime) = 0 OrElse Me._TimeMasters(CInt(TmStop)).IsTimeIncluded(StopTime) = 0) Then
                     Return True
                 Else
                     Return False
@@ -90,7 +91,7 @@ Public Class DBManager
                 If TmStop Mod 1 <> 0 Then
                     StartTime = Modules.TimeGlobs.MakeCurrentDateWithAnotherTime(StartTime, Modules.TimeGlobs.MakeCurrentDateWithAnotherTime(StopTime, Me._TimeMasters(CInt(TmStop)).StopTime).TimeOfDay)
                 Else
-                    StartTime = Modules.TimeGlobs.MakeCurrentDateWithAnotherTime(StartTime, Me._TimeMasters(CInt(TmStop)).StartTime.Subtract(Me._TimeMasters(CInt(TmStart)).StopTime))
+                    StartTime = Modules.TimeGlobs.MakeCurrentDateWithAnotherTime(StartTime, StartTime.TimeOfDay.Subtract(Me._TimeMasters(CInt(TmStop)).StartTime.Subtract(Me._TimeMasters(CInt(TmStart)).StopTime)))
                 End If
             End If
 
@@ -190,12 +191,13 @@ Public Class DBManager
                     cmd.Parameters.AddWithValue("@sName", StationName)
                     cmd.Parameters.AddWithValue("@dtStart", StartTime)
                     cmd.Parameters.AddWithValue("@dtStop", StopTime)
-                    ' Query failures return False without logging. Only connection errors reach
+                    ' Query failures are logged here and return False. Connection errors reach
                     ' the outer handler.
                     Try
                         ActivityCount = Utils.Nz(cmd.ExecuteScalar, -1)
                         bResult = (ActivityCount > -1)
                     Catch ex As Exception
+                        Utils.LogMessage(Logger.LogLevel.Error, "Exception:  {0}", ex.Message)
                         bResult = False
                     End Try
                 End Using
@@ -435,11 +437,11 @@ Public Class DBManager
     End Function
     Public Shared Function GetActiveAlarms() As List(Of AlarmObservation)
         Dim retval As New List(Of AlarmObservation)
-        ' Errors are swallowed without logging. Rows read before a failure are still returned.
+        ' Errors are logged. Rows read before a failure are still returned.
         Try
             Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.MonConnectionString)
                 myConn.Open()
-                Using dr = New SqlCommand("SELECT * FROM AlarmObservation WHERE Cleared>=0", myConn).ExecuteReader
+                Using dr = New SqlCommand("SELECT * FROM AlarmObservation WHERE Cleared=0", myConn).ExecuteReader
                     Do While dr.Read
                         Dim alarm As New AlarmObservation
                         With alarm
@@ -460,6 +462,7 @@ Public Class DBManager
                 End Using
             End Using
         Catch ex As Exception
+            Utils.LogMessage(Logger.LogLevel.Error, "Exception:  {0}", ex.Message)
         End Try
         Return retval
     End Function
@@ -468,7 +471,7 @@ Public Class DBManager
         Try
             Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.MonConnectionString)
                 myConn.Open()
-                Dim cmd As New SqlCommand("SELECT * FROM AlarmObservation WHERE Cleared >= 0 And Station = @Station", myConn)
+                Dim cmd As New SqlCommand("SELECT * FROM AlarmObservation WHERE Cleared = 0 And Station = @Station", myConn)
                 cmd.Parameters.AddWithValue("Station", Station)
                 Using dr = cmd.ExecuteReader
                     Do While dr.Read
@@ -489,6 +492,7 @@ Public Class DBManager
                 End Using
             End Using
         Catch ex As Exception
+            Utils.LogMessage(Logger.LogLevel.Error, "Exception:  {0}", ex.Message)
         End Try
         Return retval
     End Function
@@ -516,6 +520,7 @@ Public Class DBManager
                 End Using
             End Using
         Catch ex As Exception
+            Utils.LogMessage(Logger.LogLevel.Error, "Exception:  {0}", ex.Message)
         End Try
         Return retval
     End Function

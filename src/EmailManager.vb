@@ -122,10 +122,9 @@ Public Class EmailManager
         composer.Subject = AlarmObservation.GetEmailSubjectText(cAlarm)
         composer.Body = AlarmObservation.GetEmailBodyText(cAlarm)
 
-        Dim smtp = composer.CreateSmtpClient()
-        Dim message = composer.CreateMailMessage()
-
-        smtp.Send(message)
+        Using smtp = composer.CreateSmtpClient(), message = composer.CreateMailMessage()
+            smtp.Send(message)
+        End Using
         DBManager.UpdateAlarmObservation(cAlarm)
 
     End Sub

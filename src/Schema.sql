@@ -70,5 +70,5 @@ CREATE PROCEDURE UpdateAlarmObservation @iAlarmId int, @AlarmTime datetime, @Sta
 UPDATE AlarmObservation SET AlarmTime = @AlarmTime, Station = @Station, AlarmType = @AlarmType,
     Level1Notified = @Level1Notified, Level2Notified = @Level2Notified, Cleared = @Cleared,
     TimeCleared = @TimeCleared, ClearedBy = @ClearedBy
-WHERE iAlarmId = @iAlarmId
+WHERE iAlarmId = @iAlarmId AND Cleared = 0
 GO

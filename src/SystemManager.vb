@@ -214,7 +214,9 @@ Public Class SystemManager
     Private Sub HandleConnectionStatusChange(sender As Object, connected As Boolean)
         If connected = True Then
             mActiveStations = mCtCore.GetActiveStationConfig()
-            ' The activity monitor starts with the stations that are active at connect time.
+            ' The activity monitor starts with the stations that are active at connect time; the
+            ' one from an earlier connection is stopped.
+            If mActvtyMonitor IsNot Nothing Then mActvtyMonitor.Stop(5000)
             mActvtyMonitor = ActivityMonitor.GetMonitor(mActiveStations)
             AddHandler mActvtyMonitor.StationActivityOutOfRange, AddressOf HandleStationActivityAlarm
             ThreadManager.AddThread(mActvtyMonitor)

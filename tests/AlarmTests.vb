@@ -46,6 +46,11 @@ Public Class AlarmTests
         Assert.Equal(1, Stored("AL-2", AlarmObservation.ObservationType.Alarm))
         Assert.Equal(2, Stored("AL-2", AlarmObservation.ObservationType.Host))
         Assert.Equal(2, Stored("AL-2", AlarmObservation.ObservationType.Emergency))
+
+        ' Once cleared, the station's alarm is logged anew.
+        Manager.ClearActiveAlarmByStation(New AlarmObservation With {.Station = "AL-3", .ClearedBy = "operator"})
+        Manager.LogAlarm(New AlarmObservation With {.AlarmTime = Date.Now, .Station = "AL-3", .AlarmType = AlarmObservation.ObservationType.Alarm})
+        Assert.True(Hosts.WaitFor(Function() DBManager.GetStationActiveAlarms("AL-3").Any(Function(a) Not a.Cleared)))
     End Sub
 
     <Fact>

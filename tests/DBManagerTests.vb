@@ -39,7 +39,11 @@ Public Class DBManagerTests
 
         Dim clear As New AlarmObservation With {.Station = "DB-2", .Cleared = True, .TimeCleared = Date.Now, .ClearedBy = "tester"}
         Assert.True(DBManager.ClearAlarm(clear))
-        Dim cleared = DBManager.GetActiveAlarms().Single(Function(a) a.Station = "DB-2")
+        ' The alarm as read before the clear, stored after it, leaves the clear in place.
+        Assert.False(DBManager.UpdateAlarmObservation(stored))
+        Assert.DoesNotContain(DBManager.GetActiveAlarms(), Function(a) a.Station = "DB-2")
+        Assert.Empty(DBManager.GetStationActiveAlarms("DB-2"))
+        Dim cleared = DBManager.GetAlarmList().Single(Function(a) a.Station = "DB-2")
         Assert.True(cleared.Cleared)
         Assert.Equal("tester", cleared.ClearedBy)
         Assert.False(DBManager.ClearAlarm(clear))
@@ -88,6 +92,9 @@ Public Class MonitorRulesTests
                 Hosts.Sql("INSERT INTO ObservationTag (TagID, StationName, dtTimeAtCall) VALUES ('T', @p0, @p1)", name, Date.Now.AddMinutes(-10))
             Next
         Next
+        ' A station in the database that the monitor was not given, and one that the database does not list, are passed over.
+        Hosts.Sql("INSERT INTO ShareInfo (StationName, StnIPAddress) VALUES ('AM-X', '127.0.0.59')")
+        stations.Add(New StationInfo With {.StationName = "AM-0", .IPAddress = "127.0.0.50", .Enabled = True})
         Dim raised As New List(Of AlarmObservation)
         Dim monitor As New CheckedMonitor(stations)
         AddHandler monitor.StationActivityOutofRange, Sub(sender, alarm) raised.Add(alarm)

@@ -41,6 +41,11 @@ Public Class RulesTests
         Assert.True(group.ComputeActiveRange(start, finish))
         Assert.Equal(day.AddHours(8), start)
         Assert.False(group.ComputeActiveRange(day.AddHours(5), day.AddHours(9)))
+        ' A window inside the break between two entries cannot be tracked; one across it starts earlier by the break.
+        Assert.False(group.ComputeActiveRange(day.AddHours(12.25), day.AddHours(12.75)))
+        start = day.AddHours(11)
+        Assert.True(group.ComputeActiveRange(start, day.AddHours(14)))
+        Assert.Equal(day.AddHours(10), start)
 
         ' An entry whose stop equals its start spans midnight and never lowers the overall start.
         Dim spanning = Period(22, 22)

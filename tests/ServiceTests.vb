@@ -13,7 +13,6 @@ Public Class TestService
 
     Public Sub StopService()
         OnStop()
-        mHost.Abort()
     End Sub
 End Class
 
@@ -147,6 +146,10 @@ Public Class MonitorServiceTests
             Assert.True(Hosts.WaitFor(Function() second.Received("W-2")))
             Assert.False(first.Received("W-2"))
 
+            ' Every session's instance shares the one ping timer.
+            Dim timer = GetType(CabineTRACKMonitorService).GetField("_timer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Static)
+            Assert.Same(timer.GetValue(New CabineTRACKMonitorService()), timer.GetValue(New CabineTRACKMonitorService()))
+
             Dim listed As Integer = clients.GetValue(Nothing).Count
             second.Dispose()
             Raise("W-3")
@@ -166,7 +169,8 @@ Public Class MonitorServiceTests
             Hosts.Sql("INSERT INTO AlarmObservation (AlarmTime, Station, AlarmType) VALUES (@p0, @p1, 2)", Date.Now, station)
         Next
         Client.Service.ClearAlarmByStation(New AlarmObservation With {.Station = "W-5", .ClearedBy = "operator"})
-        Dim cleared = DBManager.GetStationActiveAlarms("W-5").Single()
+        Assert.DoesNotContain(Client.Service.GetAllActiveAlarms(), Function(a) a.Station = "W-5")
+        Dim cleared = DBManager.GetAlarmList().Single(Function(a) a.Station = "W-5")
         Assert.True(cleared.Cleared)
         Assert.Equal("operator", cleared.ClearedBy)
         Assert.True(cleared.TimeCleared > Date.Now.AddMinutes(-1))

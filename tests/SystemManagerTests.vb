@@ -78,7 +78,7 @@ Public Class SystemManagerTests
             ' The posting monitor raises its alarm, and clears it once posting is recent again.
             Assert.True(Hosts.WaitFor(Function() Stored(AlarmObservation.ObservationType.Posting_ActivityTimeoutManual) IsNot Nothing, 40), "posting alarm")
             Hosts.Sql("INSERT INTO MoveSpyTrack (MoveSpyDate) VALUES (@p0)", Date.Now)
-            Assert.True(Hosts.WaitFor(Function() Stored(AlarmObservation.ObservationType.Posting_ActivityTimeoutManual).Cleared, 40), "posting cleared")
+            Assert.True(Hosts.WaitFor(Function() Stored(AlarmObservation.ObservationType.Posting_ActivityTimeoutManual) Is Nothing, 40), "posting cleared")
 
             ' A minute after the start the purge and the activity check have run.
             Assert.True(Hosts.WaitFor(Function() RaisedFor("SM-A", AlarmObservation.ObservationType.UnusualLowActivity) IsNot Nothing, 40), "low activity")
