@@ -52,7 +52,7 @@ Public Class AlarmManager
     End Function
 
     Public Shared Function IsStationInAlarm(Station As StationInfo) As Boolean
-        Return DBManager.GetStationActiveAlarms(Station.StationName).Any(Function(a) Not a.Cleared)
+        Return DBManager.GetStationActiveAlarms(Station.StationName).Any()
     End Function
 
     Public Function GetAllActiveAlarms() As List(Of AlarmObservation)
