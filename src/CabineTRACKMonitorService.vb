@@ -106,8 +106,7 @@ Public Class CabineTRACKMonitorService
         SyncLock _clients
             Try
                 ' Matched by session: Mono hands out a new callback proxy on every call.
-                ' Returns False when the callback is not listed.
-                Dim bret = _clients.RemoveAll(Function(c) c Is callback OrElse CType(c, ServiceModel.IContextChannel).SessionId = CType(callback, ServiceModel.IContextChannel).SessionId) > 0
+                _clients.RemoveAll(Function(c) c Is callback OrElse CType(c, ServiceModel.IContextChannel).SessionId = CType(callback, ServiceModel.IContextChannel).SessionId)
             Catch ex As Exception
 
             End Try

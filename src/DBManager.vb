@@ -362,8 +362,7 @@ Public Class DBManager
             Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.ProdConnectionString)
                 Dim cmd As New SqlCommand("AddAlarmObservation", myConn)
                 cmd.CommandType = CommandType.StoredProcedure
-                Dim params() As SqlParameter = AlarmObservationToSqlParameters(AlarmObs)
-                cmd.Parameters.AddRange(params)
+                cmd.Parameters.AddRange(AlarmObservationToSqlParameters(AlarmObs))
                 myConn.Open()
                 retval = CInt(cmd.ExecuteScalar)
             End Using
@@ -384,7 +383,7 @@ Public Class DBManager
                 cmd.Parameters.AddWithValue("ClearedBy", AlarmObs.ClearedBy)
                 myConn.Open()
                 ' True when at least one row was changed.
-                retval = (cmd.ExecuteNonQuery < 1) = False
+                retval = cmd.ExecuteNonQuery > 0
             End Using
         Catch ex As Exception
             Utils.LogMessage(Logger.LogLevel.Error, "Exception:  {0}", ex.Message)
@@ -398,8 +397,7 @@ Public Class DBManager
                 Dim cmd As New SqlCommand("UpdateAlarmObservation", myConn)
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("iAlarmId", AlarmObs.UniqueId)
-                Dim params() As SqlParameter = AlarmObservationToSqlParameters(AlarmObs)
-                cmd.Parameters.AddRange(params)
+                cmd.Parameters.AddRange(AlarmObservationToSqlParameters(AlarmObs))
                 myConn.Open()
                 ' True only when exactly one row was changed.
                 retval = (cmd.ExecuteNonQuery = 1)
@@ -428,9 +426,8 @@ Public Class DBManager
             End If
             ' SQL Server datetime cannot hold Date.MinValue, which the readers below use to mean
             ' "no date", so that value is sent as NULL.
-            If CType(pm.DbType, System.Data.DbType) = Data.DbType.DateTime Then
-                Dim d As Date = CDate(pm.Value)
-                If d = Date.MinValue Then pm.Value = DBNull.Value
+            If pm.DbType = DbType.DateTime Then
+                If CDate(pm.Value) = Date.MinValue Then pm.Value = DBNull.Value
             End If
         Next
         Return p

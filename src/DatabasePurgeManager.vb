@@ -34,7 +34,7 @@ Public Class DatabasePurgeManager
     Private Const SQL_PurgeAlarms As String = "DELETE TOP (@batch) Alarms WHERE TimeCleared < @purgeDate SELECT @rowCnt=@@ROWCOUNT"
 
     Public Sub UpdateConfig()
-        Dim st As Boolean = Me.UpdateConfigEvent.Set()
+        Me.UpdateConfigEvent.Set()
     End Sub
 
 
@@ -93,7 +93,7 @@ Public Class DatabasePurgeManager
     Protected Sub ShutdownManager()
         LogMessage(LogLevel.Info, "Shutting down thread manager")
 
-        Dim st As Boolean = PurgeIdleEvent.WaitOne()
+        PurgeIdleEvent.WaitOne()
 
     End Sub
 #End Region
@@ -112,7 +112,7 @@ Public Class DatabasePurgeManager
     Private Sub PurgeTables()
         ' This stays reset while purging, so ShutdownManager blocks until the current purge
         ' finishes.
-        Dim locked As Boolean = PurgeIdleEvent.Reset()
+        PurgeIdleEvent.Reset()
 
         PurgeEnabled = True
         Dim pd As DateTime
@@ -121,12 +121,11 @@ Public Class DatabasePurgeManager
             ' TagObservationLog. Each value is used as days to keep: 30 removes rows older than 30
             ' days before now.
             For Each kvp As KeyValuePair(Of String, Integer) In PurgeConfig
-                Dim purged As Boolean = PurgeTable(conn, kvp.Key, 1000, Now.AddDays(-kvp.Value))
+                PurgeTable(conn, kvp.Key, 1000, Now.AddDays(-kvp.Value))
             Next
         End Using
 
         'Schedule the next purge
-        pd = DateTime.Now
         Dim tse As TimeSpan = DateTime.Now.TimeOfDay
         ' The next run is at 03:00. A purge ending at 03:05 waits until 03:00 tomorrow, about
         ' 86,100,000 ms.
@@ -190,9 +189,9 @@ Public Class DatabasePurgeManager
                 .Value = BatchCount
             End With
 
-            Dim rows_deleted As Integer = cmd.Parameters.Add(BatchParm)
-            Dim date_purged As Integer = cmd.Parameters.Add(PurgeParm)
-            Dim ddate As Integer = cmd.Parameters.Add(rowCnt)
+            cmd.Parameters.Add(BatchParm)
+            cmd.Parameters.Add(PurgeParm)
+            cmd.Parameters.Add(rowCnt)
             Dim CMPBatch As Integer = BatchCount
 
             'Start a transaction
@@ -206,10 +205,10 @@ Public Class DatabasePurgeManager
                 ' it deletes 1,000, 1,000 and 500, then stops.
                 Do Until CMPBatch <> BatchCount
 
-                    Dim affected As Integer = cmd.ExecuteNonQuery()
+                    cmd.ExecuteNonQuery()
 
                     ' A null @rowCnt counts as 0, which ends the loop.
-                    CMPBatch = CInt(If(CType(cmd.Parameters("@rowCnt"), IDbDataParameter).Value, 0))
+                    CMPBatch = CInt(If(rowCnt.Value, 0))
 
                 Loop
 

@@ -45,8 +45,6 @@ Public Class PostingMonitor
         ' sleeping out the full interval.
         [handles](IDX_STOP) = StopRequested
 
-        Dim EventCount As Integer = [handles].Length
-        Dim RunChecked As Boolean = False
         ' 30000 ms means a check every 30 seconds.
         Dim PollingIntervalMS As Integer = 30000
 
@@ -116,7 +114,7 @@ Public Class PostingMonitor
                         obs.ClearedBy = ""
                         obs.TimeCleared = Now
 
-                        Dim Updated As Boolean = DBManager.UpdateAlarmObservation(obs)
+                        DBManager.UpdateAlarmObservation(obs)
                         Logger.Log(LogLevel.Debug, "Cleared long posting activity alarm {0}.", obs)
 
                     End If

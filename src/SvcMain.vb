@@ -100,7 +100,7 @@ Partial Public Class SvcMain
 
     Protected Overrides Sub OnStop()
 
-        Dim stopped As Boolean = mSysMgr.Stop(5000)
+        mSysMgr.Stop(5000)
         mHost.Close()
 
         EventLog.WriteEntry("Stopping service.", EventLogEntryType.SuccessAudit)

@@ -74,7 +74,7 @@ Public Class SystemManager
             If Me.ExecutionSerializerWaitHandle.WaitOne(1000, False) Then
                 Exit Do
             End If
-            Dim retVal As Integer = WaitHandle.WaitAny(threadsToWaitOn)
+            WaitHandle.WaitAny(threadsToWaitOn)
         Loop
 
         ShutdownManager()
@@ -200,13 +200,10 @@ Public Class SystemManager
             End If
             If Not AlarmManager.IsStationInAlarm(Station) Then
                 Dim alarmContext As String = String.Format("Station {0}: No activity detected in the configured alarm time", Station.StationName)
-                Dim message As String = ACTMONITOR_THREAD_NAME
-                Dim source As String = Station.StationName
-                Dim sourceType As String = Station.DeviceType
                 ' The timestamp uses the 24-hour clock, such as 2:05 pm becoming 14:05:00.
-                Dim alarmDescription As String = String.Format(message, source, sourceType, Now.ToString("yyyy-MM-dd HH:mm:ss"))
+                Dim alarmDescription As String = String.Format(ACTMONITOR_THREAD_NAME, Station.StationName, Station.DeviceType, Now.ToString("yyyy-MM-dd HH:mm:ss"))
                 Dim alarmObs As AlarmObservation = AlarmEventFactory.ActivityOutOfRangeAlarm(Date.Now, Station.StationName, Station.DeviceType, AlarmObservation.ObservationType.ActivityOutOfRange)
-                Dim success As Boolean = mAlarmMgr.LogAlarm(alarmObs)
+                mAlarmMgr.LogAlarm(alarmObs)
             End If
         End If
     End Sub
