@@ -46,50 +46,50 @@ Public Class CabineTRACKMonitorService
         _timer.Enabled = False
         ' Failed subscribers are only collected here and removed after the loop, because removing
         ' from _clients inside the For Each would throw for a modified collection.
-        Dim badIdeas As New List(Of ICabineTRACKMonitorServiceCallback)
+        Dim deadClients As New List(Of ICabineTRACKMonitorServiceCallback)
         SyncLock _clients
-            For Each sub1 In _clients
+            For Each client In _clients
                 Try
-                    sub1.Ping()
+                    client.Ping()
                 Catch ce As Exception
                     LogIt(LogLevel.Debug, $"Client (callback) disconnected: {ce.ToString}{vbCrLf}{ce.StackTrace}")
-                    badIdeas.Add(sub1)
+                    deadClients.Add(client)
                 End Try
             Next
         End SyncLock
         ' Runs after the lock is released. Unsubscribe takes the same lock again for each entry.
-        DELIST(badIdeas)
+        RemoveClients(deadClients)
         _timer.Enabled = True
     End Sub
 
-    Private Shared Sub HandleOnAnAlarm(cce As AlarmObservation)
-        Dim badIdeas As New List(Of ICabineTRACKMonitorServiceCallback)
+    Private Shared Sub HandleOnAnAlarm(alarm As AlarmObservation)
+        Dim deadClients As New List(Of ICabineTRACKMonitorServiceCallback)
         SyncLock _clients
-            For Each sub1 In _clients
+            For Each client In _clients
                 Try
-                    sub1.UpdateAvailableAlarm(cce)
+                    client.UpdateAvailableAlarm(alarm)
                 Catch ce As ServiceModel.CommunicationException
-                    badIdeas.Add(sub1)
+                    deadClients.Add(client)
                     LogIt(LogLevel.Debug, "Client (callback) disconnected: {0}" & vbCrLf & "{1}", ce.ToString, ce.StackTrace)
                 Catch ex As Exception
-                    badIdeas.Add(sub1)
+                    deadClients.Add(client)
                     LogIt(LogLevel.Error, "Client (callback) disconnected: {0}", ex.Message)
                 End Try
             Next
         End SyncLock
-        DELIST(badIdeas)
+        RemoveClients(deadClients)
     End Sub
 
-    Private Shared Sub DELIST(badIdeas As List(Of ICabineTRACKMonitorServiceCallback))
-        If badIdeas.Count > 0 Then
-            For Each bad In badIdeas
+    Private Shared Sub RemoveClients(deadClients As List(Of ICabineTRACKMonitorServiceCallback))
+        If deadClients.Count > 0 Then
+            For Each bad In deadClients
                 Try
                     Unsubscribe(bad)
                 Catch ex As Exception
 
                 End Try
             Next
-            badIdeas.Clear()
+            deadClients.Clear()
         End If
     End Sub
 

@@ -192,7 +192,7 @@ Public Class DatabasePurgeManager
             cmd.Parameters.Add(BatchParm)
             cmd.Parameters.Add(PurgeParm)
             cmd.Parameters.Add(rowCnt)
-            Dim CMPBatch As Integer = BatchCount
+            Dim RowsDeleted As Integer = BatchCount
 
             'Start a transaction
             Dim tx As IDbTransaction = Source.BeginTransaction
@@ -200,15 +200,15 @@ Public Class DatabasePurgeManager
             ' deleted in this call.
             Try
                 cmd.Transaction = tx
-                ' Runs at least once because CMPBatch starts at BatchCount, and repeats while a
+                ' Runs at least once because RowsDeleted starts at BatchCount, and repeats while a
                 ' batch removes exactly BatchCount rows. With 2,500 old rows and 1,000 per batch
                 ' it deletes 1,000, 1,000 and 500, then stops.
-                Do Until CMPBatch <> BatchCount
+                Do Until RowsDeleted <> BatchCount
 
                     cmd.ExecuteNonQuery()
 
                     ' A null @rowCnt counts as 0, which ends the loop.
-                    CMPBatch = CInt(If(rowCnt.Value, 0))
+                    RowsDeleted = CInt(If(rowCnt.Value, 0))
 
                 Loop
 

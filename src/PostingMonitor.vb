@@ -48,7 +48,7 @@ Public Class PostingMonitor
         ' 30000 ms means a check every 30 seconds.
         Dim PollingIntervalMS As Integer = 30000
 
-        Dim TimerID As Integer
+        Dim WaitResult As Integer
 
         Dim Terminate As Boolean = False
 
@@ -60,11 +60,11 @@ Public Class PostingMonitor
                 Terminate = True
             Else
 
-                TimerID = WaitHandle.WaitAny([handles], PollingIntervalMS)
+                WaitResult = WaitHandle.WaitAny([handles], PollingIntervalMS)
 
                 ' Only a timeout runs the check. A signaled stop handle returns its index, and the
                 ' next pass ends the loop.
-                If TimerID = System.Threading.WaitHandle.WaitTimeout Then
+                If WaitResult = System.Threading.WaitHandle.WaitTimeout Then
                     Me.RunActivityCheck()
                 End If
 

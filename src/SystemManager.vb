@@ -26,7 +26,7 @@ Public Class SystemManager
     Private mActiveStations As List(Of StationInfo)
     Private Const MASTER_THREAD_NAME As String = "CabineTRACK Host"
     Private Const SYSMGR_THREAD_NAME As String = "System Manager"
-    Private Const ACTMONITOR_THREAD_NAME As String = "Activity Monitor: no activity at station {0} ({1}) at {2}"
+    Private Const NO_ACTIVITY_ALARM_FORMAT As String = "Activity Monitor: no activity at station {0} ({1}) at {2}"
     Private mCoreSvcMonitor As ServiceMonitor
     Private mCtCore As CoreUIControl
     ''' <summary>
@@ -183,17 +183,17 @@ Public Class SystemManager
         mActvtyMonitor.UpdateStation(Station)
 
         If Station.StnConfig.AlarmNotificationsActive = True Then
-            Dim showAlarm As Boolean = DBManager.IsWorkDay(Now)
-            ' With no group name this stays MinValue, which is earlier than any time of day. In a
-            ' 24/7 period that makes isAfterHours true.
-            Dim alarmPeriod As TimeSpan = TimeSpan.MinValue
+            Dim isWorkDay As Boolean = DBManager.IsWorkDay(Now)
+            ' With no group name this stays MinValue, which is earlier than any time of day. On a
+            ' work day that makes isAfterHours true.
+            Dim dayStopTime As TimeSpan = TimeSpan.MinValue
             If Not String.IsNullOrEmpty(Station.StnConfig.GroupName) Then
-                DBManager.GetDayStopTimeByGroup(Station.StnConfig.GroupName, alarmPeriod)
+                DBManager.GetDayStopTimeByGroup(Station.StnConfig.GroupName, dayStopTime)
             End If
-            ' After hours only when IsNow24Hr7Day is true and the period has passed. For example,
-            ' a period of 18:00 at 19:30 local time gives CompareTo < 0, so it is after hours.
+            ' After hours only on a work day once the day's stop time has passed. For example,
+            ' a stop time of 18:00 at 19:30 local time gives CompareTo < 0, so it is after hours.
             ' Otherwise it is never after hours.
-            Dim isAfterHours As Boolean = If(showAlarm, alarmPeriod.CompareTo(Now.TimeOfDay) < 0, False)
+            Dim isAfterHours As Boolean = If(isWorkDay, dayStopTime.CompareTo(Now.TimeOfDay) < 0, False)
             ' Stations set to skip after-hours monitoring get no activity alarm in that window.
             If Station.StnConfig.DoNotMonitorAfterHours = True And isAfterHours = True Then
                 Exit Sub
@@ -201,7 +201,7 @@ Public Class SystemManager
             If Not AlarmManager.IsStationInAlarm(Station) Then
                 Dim alarmContext As String = String.Format("Station {0}: No activity detected in the configured alarm time", Station.StationName)
                 ' The timestamp uses the 24-hour clock, such as 2:05 pm becoming 14:05:00.
-                Dim alarmDescription As String = String.Format(ACTMONITOR_THREAD_NAME, Station.StationName, Station.DeviceType, Now.ToString("yyyy-MM-dd HH:mm:ss"))
+                Dim alarmDescription As String = String.Format(NO_ACTIVITY_ALARM_FORMAT, Station.StationName, Station.DeviceType, Now.ToString("yyyy-MM-dd HH:mm:ss"))
                 Dim alarmObs As AlarmObservation = AlarmEventFactory.ActivityOutOfRangeAlarm(Date.Now, Station.StationName, Station.DeviceType, AlarmObservation.ObservationType.ActivityOutOfRange)
                 mAlarmMgr.LogAlarm(alarmObs)
             End If
