@@ -183,7 +183,7 @@ Public Class DBManager
         ActivityCount = -1
         Dim bResult As Boolean = False
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.ProdConnectionString)
+            Using myConn As New SqlConnection(My.Settings.ProdConnectionString)
                 myConn.Open()
 
                 Using cmd As New SqlCommand("GetTagActivityCountByTimePeriod", myConn)
@@ -211,7 +211,7 @@ Public Class DBManager
     Public Shared Function GetDayStopTimeByGroup(ByVal GroupName As String, ByRef StopTime As TimeSpan) As Boolean
         StopTime = TimeSpan.MinValue
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.ProdConnectionString)
+            Using myConn As New SqlConnection(My.Settings.ProdConnectionString)
                 myConn.Open()
 
                 'load group type master
@@ -234,7 +234,7 @@ Public Class DBManager
         Dim retval As New List(Of Station)
         ' On an error the exception is logged, and the stations read so far are still returned.
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.ProdConnectionString)
+            Using myConn As New SqlConnection(My.Settings.ProdConnectionString)
                 myConn.Open()
 
                 Using cmd As New SqlCommand("SELECT * FROM ShareInfo", myConn)
@@ -269,7 +269,7 @@ Public Class DBManager
         ' form separate groups.
         Dim retval As New SortedList(Of String, GroupTime)
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.ProdConnectionString)
+            Using myConn As New SqlConnection(My.Settings.ProdConnectionString)
                 myConn.Open()
 
                 Using cmd As New SqlCommand("SELECT * FROM GroupTimeMaster", myConn)
@@ -303,7 +303,7 @@ Public Class DBManager
         Dim bResult As Boolean = False
         Try
             ' Reads from the Orion database, not the production one.
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.OrionConnectionString)
+            Using myConn As New SqlConnection(My.Settings.OrionConnectionString)
                 myConn.Open()
 
                 Using cmd As New SqlCommand("SELECT DayOfTheWeek FROM tbl_Days WHERE (CalendarDate = @WorkDate) AND (WorkDay = 'True')", myConn)
@@ -326,7 +326,7 @@ Public Class DBManager
         Dim tmpMoveSpyTagLastActivity As DateTime = DateTime.MinValue
 
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.ProdConnectionString)
+            Using myConn As New SqlConnection(My.Settings.ProdConnectionString)
                 myConn.Open()
 
                 'Test for the last observation tag move
@@ -359,7 +359,7 @@ Public Class DBManager
         ' -1 is returned when the insert or the connection fails.
         Dim retval As Integer = -1
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.ProdConnectionString)
+            Using myConn As New SqlConnection(My.Settings.ProdConnectionString)
                 Dim cmd As New SqlCommand("AddAlarmObservation", myConn)
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddRange(AlarmObservationToSqlParameters(AlarmObs))
@@ -374,7 +374,7 @@ Public Class DBManager
     Public Shared Function ClearAlarm(ByVal AlarmObs As AlarmObservation) As Boolean
         Dim retval As Boolean = False
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.MonConnectionString)
+            Using myConn As New SqlConnection(My.Settings.MonConnectionString)
                 Dim cmd As New SqlCommand("ClearAlarm", myConn)
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("Station", AlarmObs.Station)
@@ -393,7 +393,7 @@ Public Class DBManager
     Public Shared Function UpdateAlarmObservation(ByVal AlarmObs As AlarmObservation) As Boolean
         Dim retval As Boolean = False
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.MonConnectionString)
+            Using myConn As New SqlConnection(My.Settings.MonConnectionString)
                 Dim cmd As New SqlCommand("UpdateAlarmObservation", myConn)
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("iAlarmId", AlarmObs.UniqueId)
@@ -436,7 +436,7 @@ Public Class DBManager
         Dim retval As New List(Of AlarmObservation)
         ' Errors are logged. Rows read before a failure are still returned.
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.MonConnectionString)
+            Using myConn As New SqlConnection(My.Settings.MonConnectionString)
                 myConn.Open()
                 Using dr = New SqlCommand("SELECT * FROM AlarmObservation WHERE Cleared=0", myConn).ExecuteReader
                     Do While dr.Read
@@ -466,7 +466,7 @@ Public Class DBManager
     Public Shared Function GetStationActiveAlarms(ByVal Station As String) As List(Of AlarmObservation)
         Dim retval As New List(Of AlarmObservation)
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.MonConnectionString)
+            Using myConn As New SqlConnection(My.Settings.MonConnectionString)
                 myConn.Open()
                 Dim cmd As New SqlCommand("SELECT * FROM AlarmObservation WHERE Cleared = 0 And Station = @Station", myConn)
                 cmd.Parameters.AddWithValue("Station", Station)
@@ -496,7 +496,7 @@ Public Class DBManager
     Public Shared Function GetAlarmList() As List(Of AlarmObservation)
         Dim retval As New List(Of AlarmObservation)
         Try
-            Using myConn As New SqlConnection(Global.CabineTRACK_Host_Monitor_Service.My.Settings.MonConnectionString)
+            Using myConn As New SqlConnection(My.Settings.MonConnectionString)
                 myConn.Open()
                 Using dr = New SqlCommand("SELECT * FROM AlarmObservation", myConn).ExecuteReader
                     Do While dr.Read
