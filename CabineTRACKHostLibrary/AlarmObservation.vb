@@ -41,12 +41,6 @@ Public Class AlarmObservation
         Return DirectCast(MemberwiseClone(), AlarmObservation)
     End Function
 
-    Public ReadOnly Property IsCleared As Boolean
-        Get
-            Return Cleared
-        End Get
-    End Property
-
     Public Function IsOlderThan(Minutes As Double) As Boolean
         Return Date.Now.Subtract(AlarmTime).TotalMinutes > Minutes
     End Function

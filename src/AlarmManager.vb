@@ -137,13 +137,13 @@ Public Class AlarmManager
         '   fetch records from Table LogAlarms and load them into ActiveAlarms.
         ActiveAlarms = DBManager.GetActiveAlarms
 
-        '   Notify on alarms that are cleared or older than the notification frequency,
+        '   Notify on alarms older than the notification frequency,
         '   and find the next new alarm to start the timer for.
         Dim NextMAlarmTime As DateTime = DateTime.MaxValue
 
         For Each Alarm In ActiveAlarms
-            ' Aged alarms are e-mailed again on every reload; cleared ones are not read.
-            If Alarm.IsCleared OrElse Alarm.IsOlderThan(App.Configuration.Level1AlarmTimeout) Then
+            ' Aged alarms are e-mailed again on every reload.
+            If Alarm.IsOlderThan(App.Configuration.Level1AlarmTimeout) Then
                 EmailMgr.EmailAlarm(Alarm)
             End If
 
